@@ -18,6 +18,9 @@ Module ConsoleTools
         purple  = 5
         yellow  = 6
         grey    = 7
+        aqua    = 11
+        pink    = 13
+        white   = 15
     End Enum
 
     'Helle Farben
