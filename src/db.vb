@@ -6,7 +6,7 @@ Public Class db
     ''' <summary>
     ''' Returns Nothing on any failure after printing the message, so callers must check.
     ''' </summary>
-    Function GetDataReader(ByVal CONN As OleDbConnection, ByVal Q As String) As OleDbDataReader
+    Function GetDataReader(ByVal CONN As OleDbConnection, ByVal Q As String, ByVal ParamArray Values() As Object) As OleDbDataReader
         Dim CMD As New OleDbCommand
         Try
             If CONN.State = ConnectionState.Closed Then
@@ -15,6 +15,9 @@ Public Class db
             Try
                 CMD.Connection = CONN
                 CMD.CommandText = Q
+                For Each V In Values
+                    CMD.Parameters.AddWithValue("?", V)
+                Next
                 ' CloseConnection ties the connection to the reader: closing the reader closes the
                 ' connection.
                 Dim DR As OleDbDataReader = CMD.ExecuteReader(CommandBehavior.CloseConnection)
@@ -39,10 +42,16 @@ Public Class db
         End Try
 
     End Function
-    Public Sub SetData(ByVal CONN As OleDbConnection, ByVal Q As String)
+    ''' <summary>
+    ''' Values, where given, fill the query's ? placeholders in order, as they do in GetDataReader.
+    ''' </summary>
+    Public Sub SetData(ByVal CONN As OleDbConnection, ByVal Q As String, ByVal ParamArray Values() As Object)
         Dim CMD As New OleDbCommand
         CMD.Connection = CONN
         CMD.CommandText = Q
+        For Each V In Values
+            CMD.Parameters.AddWithValue("?", V)
+        Next
         Try
             If CONN.State = ConnectionState.Closed Then
                 CONN.Open()

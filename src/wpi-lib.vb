@@ -7,6 +7,18 @@ Public Class packages
 
         Public Sub UpdatePackages()
             Console.WriteLine("UPDATE ALL PACKAGES")
+            Dim dbSql As New db
+            Dim dbcon As New OleDb.OleDbConnection With {.ConnectionString = dbSql.CS(DbPath)}
+            Dim dbdr As OleDb.OleDbDataReader = dbSql.GetDataReader(dbcon, "select distinct pkgi.pname from pkgi inner join pkga on pkga.pkgname=pkgi.pname where pkga.pkgmajor<>pkgi.major or pkga.pkgminor<>pkgi.minor")
+            If IsNothing(dbdr) Then
+                Console.WriteLine("Error fetching list")
+            ElseIf Not dbdr.HasRows Then
+                Console.WriteLine("All packages are up to date.")
+            Else
+                While dbdr.Read
+                    InstallPackage(dbdr("pname").ToString, If(Environment.Is64BitProcess, "64", "32"))
+                End While
+            End If
         End Sub
 
         Public Sub ListAvaliablePackages()
@@ -81,6 +93,7 @@ Public Class packages
 
         Public Sub InstallPackage(PackageName As String, Arch As String)
             Dim pkgf As String = ""
+            Dim pkgmajor, pkgminor As String
             Dim dbSql As New db
             Dim dbdr As OleDb.OleDbDataReader
             Dim dbcon As New OleDb.OleDbConnection With {.ConnectionString = dbSql.CS(DbPath)}
@@ -90,6 +103,8 @@ Public Class packages
                 If dbdr.HasRows Then
                     While dbdr.Read
                         pkgf = dbdr("pkgfile").ToString.Trim
+                        pkgmajor = dbdr("pkgmajor").ToString
+                        pkgminor = dbdr("pkgminor").ToString
                     End While
                 Else
                     Console.WriteLine("Package not found in repo. Check Package name or update repos.")
@@ -199,41 +214,7 @@ Public Class packages
                         If RS.ToLower <> "y" Then
                             Exit Sub
                         End If
-                        DownloadTools.DL(StringTools.StripFileFromUrl(pkgf) & pckg_archive)
-                        If IO.File.Exists(_DefaultAppDirectory & "\tmp.7z") Then
-
-                            SevenZipTools.Extract(_DefaultAppDirectory & "\tmp.7z", _DefaultAppDirectory)
-
-                            Try
-                                IO.File.Delete(_DefaultAppDirectory & "\tmp.7z")
-                            Catch ex As Exception
-                            End Try
-
-                            Try
-
-                                Dim XprocStartInfo As New ProcessStartInfo
-                                XprocStartInfo.FileName = _DefaultAppDirectory & "\" & pckg_setupfile
-                                XprocStartInfo.Arguments = pckg_setupparams
-                                Console.WriteLine(_DefaultAppDirectory & "\" & pckg_setupfile & " " & pckg_setupparams)
-                                XprocStartInfo.UseShellExecute = True
-                                XprocStartInfo.WindowStyle = ProcessWindowStyle.Hidden
-                                Dim procinstall As Process
-                                procinstall = Process.Start(XprocStartInfo)
-                                procinstall.WaitForExit()
-
-                                Try
-                                    IO.File.Delete(_DefaultAppDirectory & "\" & pckg_setupfile)
-                                Catch ex As Exception
-                                End Try
-
-                            Catch ex As Exception
-                                Console.WriteLine(ex.Message)
-                            End Try
-                        Else
-                            ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.red)
-                            Console.WriteLine("Apparently, there was some kind of error downloading the file.")
-                            ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
-                        End If
+                        InstallSetup(pkgf, pckg_archive, pckg_setupfile, pckg_setupparams)
                     Case "msi"
                         ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.pink)
                         Console.WriteLine("Warning! Selected package is a Windows Installer package. wApt will not be able to update the package.")
@@ -244,6 +225,7 @@ Public Class packages
                         If RS.ToLower <> "y" Then
                             Exit Sub
                         End If
+                        InstallSetup(pkgf, pckg_archive, pckg_setupfile, pckg_setupparams)
                     Case "wpi"
                         DownloadTools.DL(StringTools.StripFileFromUrl(pkgf) & pckg_archive)
                         If IO.File.Exists(_DefaultAppDirectory & "\tmp.7z") Then
@@ -253,6 +235,13 @@ Public Class packages
                                 Dim pv = Environment.GetEnvironmentVariable("Path")
                                 Environment.SetEnvironmentVariable("Path", AppPath.Replace("bin", "apps\") & pckg_targetdir & "\;" & pv, EnvironmentVariableTarget.Machine)
                             End If
+
+                            dbcon = New OleDb.OleDbConnection With {.ConnectionString = dbSql.CS(DbPath)}
+                            dbSql.SetData(dbcon, "delete from pkgi where pname=?", PackageName)
+                            dbSql.SetData(dbcon, "insert into pkgi (pname,major,minor,path,dateadded) values(?,?,?,?,now())", PackageName, pkgmajor, pkgminor, IO.Path.Combine(_DefaultAppDirectory, pckg_targetdir))
+                            ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.aqua)
+                            Console.WriteLine("Package '" & PackageName & "' installed.")
+                            ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
 
                             Try
                                 IO.File.Delete(_DefaultAppDirectory & "\tmp.7z")
@@ -269,6 +258,47 @@ Public Class packages
             End If
         End Sub
 
+        ''' <summary>
+        ''' Downloads the archive beside the package file, extracts it into the apps folder and starts its setup file.
+        ''' </summary>
+        Private Sub InstallSetup(pkgf As String, pckg_archive As String, pckg_setupfile As String, pckg_setupparams As String)
+            DownloadTools.DL(StringTools.StripFileFromUrl(pkgf) & pckg_archive)
+            If IO.File.Exists(_DefaultAppDirectory & "\tmp.7z") Then
+
+                SevenZipTools.Extract(_DefaultAppDirectory & "\tmp.7z", _DefaultAppDirectory)
+
+                Try
+                    IO.File.Delete(_DefaultAppDirectory & "\tmp.7z")
+                Catch ex As Exception
+                End Try
+
+                Try
+
+                    Dim XprocStartInfo As New ProcessStartInfo
+                    XprocStartInfo.FileName = _DefaultAppDirectory & "\" & pckg_setupfile
+                    XprocStartInfo.Arguments = pckg_setupparams
+                    Console.WriteLine(_DefaultAppDirectory & "\" & pckg_setupfile & " " & pckg_setupparams)
+                    XprocStartInfo.UseShellExecute = True
+                    XprocStartInfo.WindowStyle = ProcessWindowStyle.Hidden
+                    Dim procinstall As Process
+                    procinstall = Process.Start(XprocStartInfo)
+                    procinstall.WaitForExit()
+
+                    Try
+                        IO.File.Delete(_DefaultAppDirectory & "\" & pckg_setupfile)
+                    Catch ex As Exception
+                    End Try
+
+                Catch ex As Exception
+                    Console.WriteLine(ex.Message)
+                End Try
+            Else
+                ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.red)
+                Console.WriteLine("Apparently, there was some kind of error downloading the file.")
+                ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
+            End If
+        End Sub
+
         Public Sub RemovePackage(PackageName As String)
             ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.yellow)
             Console.Write("Remove pkg '" & PackageName & "'? [Y/N] ")
@@ -279,6 +309,21 @@ Public Class packages
             If LCase(Chr(RS)) <> "y" Then Exit Sub
 
             Console.WriteLine("Removing pkg '" & PackageName & "'")
+            Dim dbSql As New db
+            Dim dbcon As New OleDb.OleDbConnection With {.ConnectionString = dbSql.CS(DbPath)}
+            Dim dbdr As OleDb.OleDbDataReader = dbSql.GetDataReader(dbcon, "select path from pkgi where pname=?", PackageName)
+            If IsNothing(dbdr) Then
+                Console.WriteLine("Error fetching list")
+            ElseIf Not dbdr.Read Then
+                Console.WriteLine("Package '" & PackageName & "' is not installed.")
+            Else
+                If IO.Directory.Exists(dbdr("path").ToString) Then IO.Directory.Delete(dbdr("path").ToString, True)
+                dbcon = New OleDb.OleDbConnection With {.ConnectionString = dbSql.CS(DbPath)}
+                dbSql.SetData(dbcon, "delete from pkgi where pname=?", PackageName)
+                ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.aqua)
+                Console.WriteLine("Package removed.")
+                ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
+            End If
         End Sub
 
     End Class
