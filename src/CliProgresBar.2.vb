@@ -1,6 +1,6 @@
 Imports System.Console
 
-Module CliProgresBar
+Module CliProgresBar2
 
     Private CursorOldRow As Integer
     Private CursorOldLeft As Integer

@@ -4,12 +4,12 @@ Module CliString
     Private Tmp As String
     Private TmpState As Boolean
     ''' <summary>
-    ''' Backspaces move to the line start, spaces blank the line, and backspaces return again, so
-    ''' the new text starts over an emptied line.
+    ''' Backspaces move to the line start, spaces blank the line up to its last column, where they
+    ''' would wrap, and backspaces return again, so the new text starts over an emptied line.
     ''' </summary>
     Public Sub OverrideCurrentLine(ByVal str As String)
         Write(New String(vbBack, CStr(Console.WindowWidth + 2)))
-        Write(New String(" ", CStr(Console.WindowWidth + 2)))
+        Write(New String(" ", CStr(Console.WindowWidth - 1)))
 
         Write(New String(vbBack, CStr(Console.WindowWidth + 2)))
         Write(str)
@@ -21,7 +21,7 @@ Module CliString
     Public Sub OverrideCurrentLine(ByVal str As String, ByVal [Color] As ConsoleColor)
         SetConsoleColors(DirectCast([Color], ConsoleColor))
         Write(New String(vbBack, CStr(Console.WindowWidth + 2)))
-        Write(New String(" ", CStr(Console.WindowWidth + 2)))
+        Write(New String(" ", CStr(Console.WindowWidth - 1)))
 
         Write(New String(vbBack, CStr(Console.WindowWidth + 2)))
         Write(str)
@@ -64,7 +64,7 @@ Module CliString
 
         Dim endTmp As Integer = Tmp - Text.Length
 
-        Write(New String(" ", endTmp))
+        Write(New String(" ", Math.Max(endTmp, 0)))
 
         If Text.Length > Tmp Then
             Dim columns_ As Integer = Text.Length - Tmp

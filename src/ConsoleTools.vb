@@ -43,13 +43,15 @@ Module ConsoleTools
 #Region "Kontrolle"
     Public Sub CalcConsoleSize(ByVal AnzahlStringsXAchse As Integer, ByVal AnzahlStringsYAchse As Integer)
         ' Width comes from the length of a generated text, not from the arguments themselves.
-        Console.WindowWidth = CheckStringLenght(AnzahlStringsXAchse, AnzahlStringsYAchse)
+        Dim Width As Integer = CheckStringLenght(AnzahlStringsXAchse, AnzahlStringsYAchse)
+        ' The window must fit in the buffer, so a buffer that is too small grows first.
+        Console.SetBufferSize(Math.Max(Console.BufferWidth, Width), Math.Max(Console.BufferHeight, AnzahlStringsYAchse + 2))
+        Console.WindowWidth = Width
 
         ' Two rows more than the requested line count.
         Console.WindowHeight = AnzahlStringsYAchse + 2
 
-        ' The buffer is set after the window and to the same size, so the buffer is never smaller
-        ' than the window and nothing scrolls.
+        ' The buffer then shrinks to the window's size, so nothing scrolls.
         Console.BufferHeight = Console.WindowHeight
         Console.BufferWidth = Console.WindowWidth
     End Sub

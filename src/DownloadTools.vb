@@ -27,6 +27,7 @@ Module DownloadTools
             objFileStream = New FileStream(PublicVariables._DefaultAppDirectory & "\tmp.7z", FileMode.Create)
         Catch ex As Exception
             Console.WriteLine(ex.Message)
+            obhWebResponse.Close()
             Exit Sub
 
         End Try
@@ -41,9 +42,9 @@ Module DownloadTools
             Dim bytreceive(4096 - 1) As Byte
             Dim intnumread As Integer = obhWebResponse.GetResponseStream.Read(bytreceive, 0, 4096)
             ReadNumber += intnumread
-            ' "/" gives a Double, so 2048 of 8192 bytes shows 25. A ContentLength of 0 gives
-            ' Infinity, which CShort rejects with an OverflowException.
-            Dim percnt = CShort((ReadNumber * 100) / lonLength)
+            ' "/" gives a Double, so 2048 of 8192 bytes shows 25. A server that tells no length
+            ' (ContentLength -1), or a length of 0, leaves the bar at 0.
+            Dim percnt = If(lonLength > 0, CShort((ReadNumber * 100) / lonLength), 0)
             ' This is drawn before the end check, so the last pass shows the final total.
             PB(percnt, kbs, lonLength, ReadNumber)
             If intnumread = 0 Then Exit Do
@@ -56,7 +57,7 @@ Module DownloadTools
             If counter >= 100 Then
                 ' Speed refreshes every 100 reads and stays -1 until then. The stopwatch runs only
                 ' during the read and write.
-                kbs = 4096 * 5 / (dtimer.ElapsedMilliseconds / 1000)
+                kbs = 4096 * counter / (dtimer.ElapsedMilliseconds / 1000)
                 dtimer.Reset()
                 counter = 0
             End If

@@ -55,7 +55,7 @@ Module Output
         For Each item As Object In arr
             [String] += item & ";"
         Next
-        Return [String].Remove([String].Length - 1)
+        Return If([String] = "", [String], [String].Remove([String].Length - 1))
     End Function
 #End Region
 End Module

@@ -9,7 +9,7 @@ Module SevenZipTools
     Public Sub Extract(ByVal Arch As String, ByVal Path As String)
         CursorTop = Console.CursorTop
         CursorLeft = Console.CursorLeft
-        DrawProgresBar()
+        CliProgresBar.DrawProgresBar()
         ' The native 7-Zip library is chosen by process bitness. Both DLLs are looked up beside
         ' AppPath.
         If Environment.Is64BitProcess Then SevenZipBase.SetLibraryPath(AppPath & "\7z64.dll") Else SevenZipBase.SetLibraryPath(AppPath & "\7z32.dll")
@@ -26,6 +26,8 @@ Module SevenZipTools
         Catch ex As Exception
             WriteLine(ex.Message)
             Exit Sub
+        Finally
+            SZ.Dispose()
         End Try
         ' After extraction the cursor is always placed at column 0, row 4.
         SetCursorPosition(0, 4)
@@ -38,7 +40,7 @@ Module SevenZipTools
 
     Private Sub SZ_Extracting(ByVal sender As Object, ByVal e As ProgressEventArgs) Handles SZ.Extracting
         ' Assumes the Extracting event arguments are PercentDoneEventArgs.
-        UpdateProgresBar(DirectCast(e, PercentDoneEventArgs).PercentDone, ConsoleColor.green)
+        CliProgresBar.UpdateProgresBar(DirectCast(e, PercentDoneEventArgs).PercentDone, ConsoleColor.green)
     End Sub
 
     Private Sub SZ_ExtractionFinished(ByVal sender As Object, ByVal e As System.EventArgs) Handles SZ.ExtractionFinished

@@ -24,6 +24,7 @@ Public Class db
                 Return DR
             Catch OldbEx As OleDb.OleDbException
                 Console.WriteLine(OldbEx.Message)
+                CONN.Close()
                 Return Nothing
             End Try
         Catch OldbEx As OleDb.OleDbException
@@ -31,6 +32,7 @@ Public Class db
             Return Nothing
         Catch ex As Exception
             Console.WriteLine(ex.Message)
+            CONN.Close()
             Return Nothing
         Finally
             Try

@@ -76,6 +76,8 @@ Public Class repository
                     Console.WriteLine(ex.Message)
                     ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
                     Exit Sub
+                Finally
+                    crs.Close()
                 End Try
             End If
 
@@ -134,7 +136,7 @@ Public Class repository
                             ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.red)
                             Console.WriteLine(ex.Message)
                             ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
-                            Exit Sub
+                            Continue While
                         End Try
                         If cfe Then
 
@@ -150,7 +152,7 @@ Public Class repository
                                 ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.red)
                                 Console.WriteLine(ex.Message)
                                 ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
-                                Exit Sub
+                                Continue While
                             End Try
                         End If
 
@@ -165,27 +167,35 @@ Public Class repository
                                 cs = New IO.StreamReader(cis.GetResponseStream)
                                 dbcon = New OleDb.OleDbConnection With {.ConnectionString = dbSql.CS(DbPath)}
 
-                                ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.aqua)
-                                Console.WriteLine("Removing packages from repo...")
-                                ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
-                                dbSql.SetData(dbcon, "delete from pkga where id_repo=" & dbdr("id").ToString & "")
-
+                                ' The whole file is read first, so a file that fails to parse leaves the old packages.
+                                Dim pckgs As New List(Of Object())
                                 Dim ln As String
                                 Do Until cs.EndOfStream
                                     ln = cs.ReadLine
                                     Select Case True
                                         Case ln.Trim.ToLower.StartsWith("<pckg ") 'pkg type
-                                            dbSql.SetData(dbcon, "insert into pkga (id_repo,pkgname,pkgmajor,pkgminor,pkg32,pkg64,pkgfile) values(" & dbdr("id").ToString & ",'" & Replace(XmlTools.GetXmlElem(ln.Trim), "'", "''") & "','" & Replace(XmlTools.GetXmlAttrib(ln.Trim, "major"), "'", "''") & "','" & Replace(XmlTools.GetXmlAttrib(ln.Trim, "minor"), "'", "''") & "'," & XmlTools.GetXmlAttrib(ln.Trim, "x32") & "," & XmlTools.GetXmlAttrib(ln.Trim, "x64") & ",'" & Replace(dbdr("repourl").ToString & "/" & XmlTools.GetXmlAttrib(ln.Trim, "file"), "'", "''") & "')")
-                                            ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.aqua)
-                                            Console.WriteLine("Package '" & XmlTools.GetXmlElem(ln.Trim) & "' added...")
-                                            ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
+                                            pckgs.Add({dbdr("id"), XmlTools.GetXmlElem(ln.Trim), XmlTools.GetXmlAttrib(ln.Trim, "major"), XmlTools.GetXmlAttrib(ln.Trim, "minor"), CBool(XmlTools.GetXmlAttrib(ln.Trim, "x32")), CBool(XmlTools.GetXmlAttrib(ln.Trim, "x64")), dbdr("repourl").ToString & "/" & XmlTools.GetXmlAttrib(ln.Trim, "file")})
                                     End Select
                                 Loop
+
+                                ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.aqua)
+                                Console.WriteLine("Removing packages from repo...")
+                                ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
+                                dbSql.SetData(dbcon, "delete from pkga where id_repo=" & dbdr("id").ToString & "")
+
+                                For Each pckg In pckgs
+                                    dbSql.SetData(dbcon, "insert into pkga (id_repo,pkgname,pkgmajor,pkgminor,pkg32,pkg64,pkgfile) values(?,?,?,?,?,?,?)", pckg)
+                                    ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.aqua)
+                                    Console.WriteLine("Package '" & pckg(1) & "' added...")
+                                    ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
+                                Next
                             Catch ex As Exception
                                 ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.red)
                                 Console.WriteLine(ex.Message)
                                 ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
-                                Exit Sub
+                                Continue While
+                            Finally
+                                cis.Close()
                             End Try
 
                         End If
@@ -193,6 +203,7 @@ Public Class repository
                 Else
                     Console.WriteLine("List empty")
                 End If
+                dbdr.Close()
             Else
                 Console.WriteLine("Error fetching list")
             End If
@@ -223,6 +234,7 @@ Public Class repository
                 Else
                     Console.WriteLine("List empty")
                 End If
+                dbdr.Close()
             Else
                 Console.WriteLine("Error fetching list")
             End If

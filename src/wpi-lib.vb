@@ -19,6 +19,7 @@ Public Class packages
                     InstallPackage(dbdr("pname").ToString, If(Environment.Is64BitProcess, "64", "32"))
                 End While
             End If
+            If Not IsNothing(dbdr) Then dbdr.Close()
         End Sub
 
         Public Sub ListAvaliablePackages()
@@ -52,6 +53,7 @@ Public Class packages
                 Else
                     Console.WriteLine("List empty")
                 End If
+                dbdr.Close()
             Else
                 Console.WriteLine("Error fetching list")
             End If
@@ -86,6 +88,7 @@ Public Class packages
                 Else
                     Console.WriteLine("List empty")
                 End If
+                dbdr.Close()
             Else
                 Console.WriteLine("Error fetching list")
             End If
@@ -109,6 +112,7 @@ Public Class packages
                 Else
                     Console.WriteLine("Package not found in repo. Check Package name or update repos.")
                 End If
+                dbdr.Close()
             Else
                 Console.WriteLine("Error fetching list")
             End If
@@ -200,6 +204,8 @@ Public Class packages
                         Console.WriteLine(ex.Message)
                         ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
                         Exit Sub
+                    Finally
+                        cis.Close()
                     End Try
                 End If
 
@@ -324,6 +330,7 @@ Public Class packages
                 Console.WriteLine("Package removed.")
                 ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)
             End If
+            If Not IsNothing(dbdr) Then dbdr.Close()
         End Sub
 
     End Class

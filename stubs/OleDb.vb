@@ -119,6 +119,10 @@ Namespace System.Data.OleDb
                 Return Rows(Position)(Name)
             End Get
         End Property
+
+        ' The rows are held in memory: no connection is left to close.
+        Public Sub Close()
+        End Sub
     End Class
 
     Public Class OleDbException

@@ -31,6 +31,7 @@ Namespace SevenZip
 
     Public Class SevenZipExtractor
         Inherits SevenZipBase
+        Implements IDisposable
         Public Event Extracting As EventHandler(Of ProgressEventArgs)
         Public Event ExtractionFinished As EventHandler(Of EventArgs)
         Private ReadOnly ArchiveFile As String
@@ -57,6 +58,10 @@ Namespace SevenZip
                 Next
             End Using
             RaiseEvent ExtractionFinished(Me, EventArgs.Empty)
+        End Sub
+
+        ' Each extraction opens and closes the archive itself: nothing is held to release.
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 

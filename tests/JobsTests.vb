@@ -15,15 +15,19 @@ Public Class JobsTests
     Private ReadOnly Url As String
     Private ReadOnly Repos As repository.cli
     Private ReadOnly Pkgs As packages.cli
+    Private NoLength As Boolean
 
     Public Sub New()
         File.Delete(Path.Combine(Path.GetDirectoryName(GetType(db).Assembly.Location), "wpi.accdb"))
         Directory.CreateDirectory(Path.Combine(RepoDir, "pkgs"))
+        Directory.CreateDirectory(Path.Combine(RepoDir, "hello"))
         Directory.CreateDirectory(Apps)
         WriteRepo("1", "0")
-        File.WriteAllText(Path.Combine(RepoDir, "pkgs", "hello.xml"), "<pckg type=""wpi"">" & vbLf & "<archive64>hello.7z</archive64>" & vbLf & "<directory>hello</directory>" & vbLf & "<addtopath>false</addtopath>" & vbLf & "</pckg>")
+        ' The hello package file is named as its folder, so the archive's URL is found from the last part alone.
+        File.WriteAllText(Path.Combine(RepoDir, "hello", "hello"), "<pckg type=""wpi"">" & vbLf & "<archive64>hello.7z</archive64>" & vbLf & "<directory>hello</directory>" & vbLf & "<addtopath>false</addtopath>" & vbLf & "</pckg>")
         File.WriteAllText(Path.Combine(RepoDir, "pkgs", "setup.xml"), "<pckg type=""msi"">" & vbLf & "<archive64>hello.7z</archive64>" & vbLf & "<setupfile64>setup.msi</setupfile64>" & vbLf & "<params>/quiet</params>" & vbLf & "</pckg>")
         File.Copy(Path.Combine(AppContext.BaseDirectory, "data", "hello.7z"), Path.Combine(RepoDir, "pkgs", "hello.7z"))
+        File.Copy(Path.Combine(AppContext.BaseDirectory, "data", "hello.7z"), Path.Combine(RepoDir, "hello", "hello.7z"))
 
         Dim Probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
         Probe.Start()
@@ -48,7 +52,7 @@ Public Class JobsTests
             Dim FileName = Path.Combine(RepoDir, Context.Request.Url.AbsolutePath.TrimStart("/"c))
             If File.Exists(FileName) Then
                 Dim Body = File.ReadAllBytes(FileName)
-                Context.Response.ContentLength64 = Body.Length
+                If Not NoLength Then Context.Response.ContentLength64 = Body.Length
                 Context.Response.OutputStream.Write(Body, 0, Body.Length)
             Else
                 Context.Response.StatusCode = 404
@@ -58,9 +62,9 @@ Public Class JobsTests
     End Sub
 
     Private Sub WriteRepo(Major As String, Minor As String, Optional Extra As String = "")
-        File.WriteAllText(Path.Combine(RepoDir, "repo.xml"), "<repo>" & vbLf & "<name>testrepo</name>" & vbLf &
-            "<pckg major=""" & Major & """ minor=""" & Minor & """ x32=""false"" x64=""true"" file=""pkgs/hello.xml"">hello</pckg>" & vbLf &
-            "<pckg major=""2"" minor=""1"" x32=""false"" x64=""true"" file=""pkgs/setup.xml"">setupper</pckg>" & vbLf & Extra & "</repo>")
+        File.WriteAllText(Path.Combine(RepoDir, "repo.xml"), "<repo>" & vbLf & "<name>testrepo</name>" & vbLf & Extra &
+            "<pckg major=""" & Major & """ minor=""" & Minor & """ x32=""false"" x64=""true"" file=""hello/hello"">hello</pckg>" & vbLf &
+            "<pckg major=""2"" minor=""1"" x32=""false"" x64=""true"" file=""pkgs/setup.xml"">setupper</pckg>" & vbLf & "</repo>")
     End Sub
 
     ' Runs a call with Input as the console's input and returns what it printed.
@@ -104,6 +108,16 @@ Public Class JobsTests
         Dim Listed = Run(AddressOf Pkgs.ListAvaliablePackages)
         Assert.Contains("hello", Listed)
         Assert.DoesNotContain("oldpkg", Listed)
+
+        ' A repo whose file fails to parse keeps its packages, and the repos after it are still read.
+        Directory.CreateDirectory(Path.Combine(RepoDir, "two"))
+        File.WriteAllText(Path.Combine(RepoDir, "two", "repo.xml"), "<repo>" & vbLf & "<name>tworepo</name>" & vbLf & "<pckg major=""1"" minor=""0"" x32=""true"" x64=""true"" file=""p.xml"">twopkg</pckg>" & vbLf & "</repo>")
+        Run(Sub() Repos.AddRepo(Url & "/two"))
+        WriteRepo("1", "0", "<pckg major=""3"" minor=""0""" & vbLf & "x32=""true"" x64=""true"" file=""pkgs/new.xml"">newpkg</pckg>" & vbLf)
+        Run(AddressOf Repos.UpdateRepos)
+        Listed = Run(AddressOf Pkgs.ListAvaliablePackages)
+        Assert.Contains("hello", Listed)
+        Assert.Contains("twopkg", Listed)
     End Sub
 
     <Fact>
@@ -138,6 +152,9 @@ Public Class JobsTests
         Assert.False(Directory.Exists(Path.Combine(Apps, "hello")))
         Assert.Contains("Package 'hello' installed.", Run(Sub() Pkgs.InstallPackage("hello", "64"), "y" & vbLf))
         Assert.Equal("hello world", File.ReadAllText(Path.Combine(Apps, "hello", "hello.txt")).Trim)
+        ' A server may send the archive without telling its length.
+        NoLength = True
+        Assert.Contains("Package 'hello' installed.", Run(Sub() Pkgs.InstallPackage("hello", "64"), "y" & vbLf))
     End Sub
 
     <Fact>
