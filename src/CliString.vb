@@ -8,10 +8,10 @@ Module CliString
     ''' would wrap, and backspaces return again, so the new text starts over an emptied line.
     ''' </summary>
     Public Sub OverrideCurrentLine(ByVal str As String)
-        Write(New String(vbBack, CStr(Console.WindowWidth + 2)))
-        Write(New String(" ", CStr(Console.WindowWidth - 1)))
+        Write(New String(vbBack, Console.WindowWidth + 2))
+        Write(New String(" ", Console.WindowWidth - 1))
 
-        Write(New String(vbBack, CStr(Console.WindowWidth + 2)))
+        Write(New String(vbBack, Console.WindowWidth + 2))
         Write(str)
     End Sub
 
@@ -19,11 +19,11 @@ Module CliString
     ''' The colour stays set after this call returns.
     ''' </summary>
     Public Sub OverrideCurrentLine(ByVal str As String, ByVal [Color] As ConsoleColor)
-        SetConsoleColors(DirectCast([Color], ConsoleColor))
-        Write(New String(vbBack, CStr(Console.WindowWidth + 2)))
-        Write(New String(" ", CStr(Console.WindowWidth - 1)))
+        SetConsoleColors([Color])
+        Write(New String(vbBack, Console.WindowWidth + 2))
+        Write(New String(" ", Console.WindowWidth - 1))
 
-        Write(New String(vbBack, CStr(Console.WindowWidth + 2)))
+        Write(New String(vbBack, Console.WindowWidth + 2))
         Write(str)
     End Sub
 

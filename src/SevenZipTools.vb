@@ -39,8 +39,7 @@ Module SevenZipTools
     Private WithEvents SZ As SevenZipExtractor
 
     Private Sub SZ_Extracting(ByVal sender As Object, ByVal e As ProgressEventArgs) Handles SZ.Extracting
-        ' Assumes the Extracting event arguments are PercentDoneEventArgs.
-        CliProgresBar.UpdateProgresBar(DirectCast(e, PercentDoneEventArgs).PercentDone, ConsoleColor.green)
+        CliProgresBar.UpdateProgresBar(e.PercentDone, ConsoleColor.green)
     End Sub
 
     Private Sub SZ_ExtractionFinished(ByVal sender As Object, ByVal e As System.EventArgs) Handles SZ.ExtractionFinished
