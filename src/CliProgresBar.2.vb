@@ -2,7 +2,6 @@ Imports System.Console
 
 Module CliProgresBar2
 
-    Private CursorOldRow As Integer
     Private CursorOldLeft As Integer
     Private CursorMaxLeft As Integer
 
@@ -12,7 +11,6 @@ Module CliProgresBar2
         Dim Lenght As Integer = (Console.WindowWidth - 3) \ 7
         Console.CursorTop += 2
         Console.CursorLeft = 1
-        CursorOldRow = Console.CursorTop
 
         Write("0% ")
         Write(New String("#", Lenght))

@@ -1,8 +1,6 @@
 Imports System.Console
 
 Module CliString
-    Private Tmp As String
-    Private TmpState As Boolean
     ''' <summary>
     ''' Backspaces move to the line start, spaces blank the line up to its last column, where they
     ''' would wrap, and backspaces return again, so the new text starts over an emptied line.
@@ -54,7 +52,6 @@ Module CliString
     ''' </summary>
     Public Function LenghtToConsoleLenght(ByVal Text As String, ByVal Array_ As Array) As String
         Dim Tmp As Integer = 0
-        Dim retags As New String("")
 
         For i = 0 To Array_.Length - 1
             If Array_(i).ToString.Length > Tmp Then

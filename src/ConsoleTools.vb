@@ -61,9 +61,9 @@ Module ConsoleTools
     ''' returns the length without the final ';'. With (1, 1) the text is "0;1;", which gives 3.
     ''' </summary>
     Public Function CheckStringLenght(ByVal AnzahlStringsXAchse As Integer, ByVal AnzahlStringsYAchse As Integer) As Integer
-        Dim controlLenghtString As New String("")
-        Dim temp As New String("")
-        Dim nummer As New Integer
+        Dim controlLenghtString As String = ""
+        Dim temp As String = ""
+        Dim nummer As Integer
 
         For x = 0 To AnzahlStringsXAchse
             nummer = 0

@@ -6,11 +6,8 @@ Module DownloadTools
     Private obhWebResponse As HttpWebResponse
     Private objFileStream As FileStream
 
-    Private CursorTop, CursorLeft As Integer
     Dim lonLength As Long = 0
     Public Sub DL(ByVal URL As String)
-        CursorTop = Console.CursorTop
-        CursorLeft = Console.CursorLeft
         CliProgresBar.DrawProgresBar()
         If IO.File.Exists(PublicVariables._DefaultAppDirectory & "\tmp.7z") Then IO.File.Delete(PublicVariables._DefaultAppDirectory & "\tmp.7z")
         Try

@@ -17,7 +17,6 @@ Module Output
 
 #Region "Center"
     Public Sub CenterStr(ByVal line As String)
-        Dim Row As Integer = Console.WindowHeight - Console.CursorTop - 2
         ' Padding of (width + length) \ 2 centres the text. With width 80 and "abcd", PadLeft(42)
         ' adds 38 spaces.
         Dim wlinePadding As Integer = (Console.WindowWidth + line.Length) \ 2
@@ -25,7 +24,6 @@ Module Output
     End Sub
 
     Public Sub CenterStr(ByVal Line As String, ByVal [Color] As ConsoleColor)
-        Dim Row As Integer = Console.WindowHeight - Console.CursorTop - 2
         Dim wlinePadding As Integer = (Console.WindowWidth + Line.Length) \ 2
         CliString.OverrideCurrentLine(Line.PadLeft(wlinePadding), [Color])
     End Sub

@@ -2,13 +2,8 @@ Imports System.Console
 Imports SevenZip
 
 Module SevenZipTools
-    Private CursorTop As Integer
-    Private CursorLeft As Integer
-
 
     Public Sub Extract(ByVal Arch As String, ByVal Path As String)
-        CursorTop = Console.CursorTop
-        CursorLeft = Console.CursorLeft
         CliProgresBar.DrawProgresBar()
         ' The native 7-Zip library is chosen by process bitness. Both DLLs are looked up beside
         ' AppPath.

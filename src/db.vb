@@ -20,8 +20,7 @@ Public Class db
                 Next
                 ' CloseConnection ties the connection to the reader: closing the reader closes the
                 ' connection.
-                Dim DR As OleDbDataReader = CMD.ExecuteReader(CommandBehavior.CloseConnection)
-                Return DR
+                Return CMD.ExecuteReader(CommandBehavior.CloseConnection)
             Catch OldbEx As OleDb.OleDbException
                 Console.WriteLine(OldbEx.Message)
                 CONN.Close()
@@ -40,7 +39,6 @@ Public Class db
             Catch ex As Exception
                 Console.WriteLine(ex.Message)
             End Try
-            CMD.Dispose()
         End Try
 
     End Function
