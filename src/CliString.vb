@@ -51,20 +51,20 @@ Module CliString
     ''' it writes 3 spaces and returns "x".
     ''' </summary>
     Public Function LenghtToConsoleLenght(ByVal Text As String, ByVal Array_ As Array) As String
-        Dim Tmp As Integer = 0
+        Dim Longest As Integer = 0
 
         For i = 0 To Array_.Length - 1
-            If Array_(i).ToString.Length > Tmp Then
-                Tmp = Array_(i).ToString.Length
+            If Array_(i).ToString.Length > Longest Then
+                Longest = Array_(i).ToString.Length
             End If
         Next
 
-        Dim endTmp As Integer = Tmp - Text.Length
+        Dim Padding As Integer = Longest - Text.Length
 
-        Write(New String(" ", Math.Max(endTmp, 0)))
+        Write(New String(" ", Math.Max(Padding, 0)))
 
-        If Text.Length > Tmp Then
-            Dim columns_ As Integer = Text.Length - Tmp
+        If Text.Length > Longest Then
+            Dim columns_ As Integer = Text.Length - Longest
             Text = Text.Remove(Text.Length - columns_, columns_)
         End If
 

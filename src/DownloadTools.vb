@@ -3,7 +3,7 @@ Imports System.Net
 
 Module DownloadTools
     Private objWebRequest As HttpWebRequest
-    Private obhWebResponse As HttpWebResponse
+    Private objWebResponse As HttpWebResponse
     Private objFileStream As FileStream
 
     Dim lonLength As Long = 0
@@ -12,19 +12,19 @@ Module DownloadTools
         If IO.File.Exists(PublicVariables._DefaultAppDirectory & "\tmp.7z") Then IO.File.Delete(PublicVariables._DefaultAppDirectory & "\tmp.7z")
         Try
             objWebRequest = CType(WebRequest.Create(URL), HttpWebRequest)
-            obhWebResponse = CType(objWebRequest.GetResponse(), HttpWebResponse)
+            objWebResponse = CType(objWebRequest.GetResponse(), HttpWebResponse)
         Catch ex As Exception
             Console.WriteLine(ex.Message)
             Exit Sub
         End Try
 
-        lonLength = obhWebResponse.ContentLength
+        lonLength = objWebResponse.ContentLength
 
         Try
             objFileStream = New FileStream(PublicVariables._DefaultAppDirectory & "\tmp.7z", FileMode.Create)
         Catch ex As Exception
             Console.WriteLine(ex.Message)
-            obhWebResponse.Close()
+            objWebResponse.Close()
             Exit Sub
 
         End Try
@@ -37,7 +37,7 @@ Module DownloadTools
             dtimer.Start()
 
             Dim bytreceive(4096 - 1) As Byte
-            Dim intnumread As Integer = obhWebResponse.GetResponseStream.Read(bytreceive, 0, 4096)
+            Dim intnumread As Integer = objWebResponse.GetResponseStream.Read(bytreceive, 0, 4096)
             ReadNumber += intnumread
             ' "/" gives a Double, so 2048 of 8192 bytes shows 25. A server that tells no length
             ' (ContentLength -1), or a length of 0, leaves the bar at 0.
@@ -60,7 +60,7 @@ Module DownloadTools
             End If
         Loop
 
-        obhWebResponse.GetResponseStream.Close()
+        objWebResponse.GetResponseStream.Close()
         objFileStream.Close()
 
         ConsoleTools.SetConsoleColors(ConsoleTools.ConsoleColor.grey)

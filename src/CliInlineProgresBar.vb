@@ -1,6 +1,6 @@
 Imports System.Console
 
-Module CliProgresBar2
+Module CliInlineProgresBar
 
     Private CursorOldLeft As Integer
     Private CursorMaxLeft As Integer
@@ -28,8 +28,8 @@ Module CliProgresBar2
         SetConsoleColors([Color])
         ' The target column scales with Percentage. Because CursorOldLeft persists between calls,
         ' each call draws only columns not yet filled.
-        Dim Tmp As Integer = ((Percentage * CursorMaxLeft) \ 100)
-        For i = CursorOldLeft To Tmp
+        Dim TargetLeft As Integer = ((Percentage * CursorMaxLeft) \ 100)
+        For i = CursorOldLeft To TargetLeft
             Write("|")
 
             Console.CursorLeft = i
