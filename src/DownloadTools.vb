@@ -37,7 +37,7 @@ Module DownloadTools
             dtimer.Start()
 
             Dim bytreceive(4096 - 1) As Byte
-            Dim intnumread As Integer = objWebResponse.GetResponseStream.Read(bytreceive, 0, 4096)
+            Dim intnumread As Integer = objWebResponse.GetResponseStream.Read(bytreceive, 0, bytreceive.Length)
             ReadNumber += intnumread
             ' "/" gives a Double, so 2048 of 8192 bytes shows 25. A server that tells no length
             ' (ContentLength -1), or a length of 0, leaves the bar at 0.
@@ -54,7 +54,7 @@ Module DownloadTools
             If counter >= 100 Then
                 ' Speed refreshes every 100 reads and stays -1 until then. The stopwatch runs only
                 ' during the read and write.
-                kbs = 4096 * counter / (dtimer.ElapsedMilliseconds / 1000)
+                kbs = bytreceive.Length * counter / (dtimer.ElapsedMilliseconds / 1000)
                 dtimer.Reset()
                 counter = 0
             End If
